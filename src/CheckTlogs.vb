@@ -156,9 +156,9 @@ Module CheckTlogs
             If m_sGoodDir > "" Then
                 dirinfo = New IO.DirectoryInfo(m_sGoodDir)
                 If dirinfo.Exists Then
-                    'Reformat, add trailing backslash
+                    'Reformat, add trailing directory separator, as FullName of the input directory ends with it
                     m_sGoodDir = dirinfo.FullName
-                    If Not m_sGoodDir.EndsWith("\") Then m_sGoodDir = m_sGoodDir & "\"
+                    If Not m_sGoodDir.EndsWith(IO.Path.DirectorySeparatorChar) Then m_sGoodDir = m_sGoodDir & IO.Path.DirectorySeparatorChar
                     ' If the two matched, File.Exists would find the file itself, and MoveFile
                     ' would rename it with a numeric suffix in the same directory.
                     If m_sGoodDir = m_sInputDir Then
@@ -181,9 +181,9 @@ Module CheckTlogs
             If m_sBadDir > "" Then
                 dirinfo = New IO.DirectoryInfo(m_sBadDir)
                 If dirinfo.Exists Then
-                    'Reformat, add trailing backslash
+                    'Reformat, add trailing directory separator, as FullName of the input directory ends with it
                     m_sBadDir = dirinfo.FullName
-                    If Not m_sBadDir.EndsWith("\") Then m_sBadDir = m_sBadDir & "\"
+                    If Not m_sBadDir.EndsWith(IO.Path.DirectorySeparatorChar) Then m_sBadDir = m_sBadDir & IO.Path.DirectorySeparatorChar
                     If m_sBadDir = m_sInputDir Then
                         Throw New Exception("Bad directory and input directory are the same.")
                     End If
@@ -440,15 +440,15 @@ Module CheckTlogs
                     sByte3 = Convert.UnpackByte(bByte3)
                     sByte4 = Convert.UnpackByte(bByte4)
 
-                    ' Each unpacked byte is range-checked as a string, so a value outside
-                    ' "00".."99" marks the file bad before CInt sees it.
-                    If sByte2 < "00" Or sByte2 > "99" Then
+                    ' Each unpacked byte must be two decimal digits, so a value such as "4A" or
+                    ' "C8" marks the file bad before CInt sees it.
+                    If Not sByte2 Like "##" Then
                         bBadTlog = True
                         Exit While
-                    ElseIf sByte3 < "00" Or sByte3 > "99" Then
+                    ElseIf Not sByte3 Like "##" Then
                         bBadTlog = True
                         Exit While
-                    ElseIf sByte4 < "00" Or sByte4 > "99" Then
+                    ElseIf Not sByte4 Like "##" Then
                         bBadTlog = True
                         Exit While
                     End If
