@@ -465,13 +465,14 @@ Module CheckTlogs
                     End If
 
                     ' The byte at offset 15 of the transaction's first record holds its record
-                    ' count; adding 32 times that count jumps to the first record of the next
-                    ' transaction.
+                    ' count Mod 256, so 0 stands for 256; adding 32 times that count jumps to the
+                    ' first record of the next transaction, or short of it by whole 256s, which the
+                    ' read-ahead above makes up.
                     FileSystem.FileGet(1, bTranCount, iByte + 15 + 1)
 
                     'Any transaction in this file can be used to find the
                     'next terminator.  File is down to simple binary search
-                    iByte += (32 * bTranCount)
+                    iByte += (32 * If(bTranCount = 0, 256, bTranCount))
 
                 End While
 

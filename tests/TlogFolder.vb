@@ -32,6 +32,8 @@ Friend NotInheritable Class TlogFolder
         info.UseShellExecute = False
         info.RedirectStandardOutput = True
         Using process As Process = Process.Start(info)
+            ' A run that hangs is stopped, so that its test fails on the output it gave.
+            If Not process.WaitForExit(60000) Then process.Kill()
             output = process.StandardOutput.ReadToEnd()
             process.WaitForExit()
             Return process.ExitCode
