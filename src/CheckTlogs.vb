@@ -309,7 +309,7 @@ Module CheckTlogs
                             'Missing or non-numeric store number field
                             bBadTlog = True
                             Exit While
-                        ElseIf StoreNum <> CInt(sarr(2)) Then
+                        ElseIf StoreNum <> CDbl(sarr(2)) Then
                             'look at 2nd field, compare to passed in StoreNum
                             bBadTlog = True
                             Exit While

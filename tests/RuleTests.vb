@@ -7,11 +7,13 @@ Public Class RuleTests
             File.WriteAllText(folder.PathOf("in/TLOG11111.DAT"), "")
             File.WriteAllText(folder.PathOf("in/TLOG22222.DAT"), "A" & vbTab & "22222" & vbLf & "B" & vbLf)
             File.WriteAllText(folder.PathOf("in/TLOG33333.DAT"), "A" & vbTab & "x" & vbLf)
+            File.WriteAllText(folder.PathOf("in/TLOG44444.DAT"), "A" & vbTab & "123456789012" & vbLf)
             Dim output As String = Nothing
             Assert.Equal(0, folder.Run(".\in\TLOG*.*", output))
             Assert.Matches("Bad Tlog .*TLOG11111\.DAT \(0\)", output)
             Assert.Matches("Bad Tlog .*TLOG22222\.DAT \(2\)", output)
             Assert.Matches("Bad Tlog .*TLOG33333\.DAT \(1\)", output)
+            Assert.Matches("Bad Tlog .*TLOG44444\.DAT \(1\)", output)
         End Using
     End Sub
 
