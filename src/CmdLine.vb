@@ -188,32 +188,32 @@ Module CmdLine
             OpenQuotePos = InStr(tempStringWork, """")
             If OpenQuotePos = 0 Then
                 'no more quoted values, pass the remaining words into tArg()
-                Dim javaTemp As String() = Split(tempStringWork, " ")
-                For ctr = 0 To UBound(javaTemp)
+                Dim Words As String() = Split(tempStringWork, " ")
+                For ctr = 0 To UBound(Words)
                     i = i + 1
                     ReDim Preserve tArg(i)
-                    tArg(i) = javaTemp(ctr)
+                    tArg(i) = Words(ctr)
                 Next
                 Exit Do
             ElseIf OpenQuotePos > 1 Then
                 tempString = Trim(Mid(tempStringWork, 1, OpenQuotePos - 1))
                 tempStringWork = Trim(Mid(tempStringWork, OpenQuotePos))
-                Dim javaTemp As String() = Split(tempString, " ")
-                For ctr = 0 To UBound(javaTemp)
+                Dim Words As String() = Split(tempString, " ")
+                For ctr = 0 To UBound(Words)
                     i = i + 1
                     ReDim Preserve tArg(i)
-                    tArg(i) = javaTemp(ctr)
+                    tArg(i) = Words(ctr)
                 Next
             End If
             ' Start at 2 to skip the opening quote, which is now at position 1.
             CloseQuotePos = InStr(2, tempStringWork, """")
             If CloseQuotePos = 0 Then
                 'no closing quote, pass the remaining words into tArg()
-                Dim javaTemp As String() = Split(tempStringWork, " ")
-                For ctr = 0 To UBound(javaTemp)
+                Dim Words As String() = Split(tempStringWork, " ")
+                For ctr = 0 To UBound(Words)
                     i = i + 1
                     ReDim Preserve tArg(i)
-                    tArg(i) = javaTemp(ctr)
+                    tArg(i) = Words(ctr)
                 Next
                 Exit Do
             End If
