@@ -136,7 +136,7 @@ Module CheckTlogs
             iPos = InStr(iPos + 1, m_sInputPath, "\")
         End While
 
-        'At this point, m_sInpurDir contains the directory name alone.
+        'At this point, m_sInputDir contains the directory name alone.
         If iPosPrevious = 0 Then m_sInputDir = ".\" Else m_sInputDir = Mid(m_sInputPath, 1, iPosPrevious)
 
         dirinfo = New IO.DirectoryInfo(m_sInputDir)
